@@ -69,7 +69,7 @@ Public Class frmMain
 
         txtSpecUserName.Text = "DDaemonSystemUser"
         chbGoodSpecUserName.Checked = IsLoginExists("DDaemonSystemUser", sqlConWrk)
-        chbGoodSpecUserName.Checked = IsDBUserExists("DDaemonSystemUser", sqlConWrk)
+        chbGoodSpecUserPass.Checked = IsDBUserExists("DDaemonSystemUser", sqlConWrk)
 
         Dim objPers As New DDLaminaria.Personality(pstrSqlRealServerName)
         txtSpecUserPass.Text = objPers.GetDDaemonPassword

@@ -5,7 +5,7 @@ Imports System.Xml
 ''' <summary>
 ''' The program's start and the connection settings that frmMain reads.
 ''' </summary>
-Module modMain
+Public Module modMain
     Public pstrConnString As String
     Public pstrServerName As String
     Public pstrDataBase As String
@@ -44,7 +44,7 @@ Module modMain
 
         Using sqlConWrk As New SqlConnection(pstrConnString)
             sqlConWrk.Open()
-            Dim sqlRdrWrk As SqlDataReader = New SqlCommand("select @@SERVERNAME, DB_NAME(), @@VERSION, convert(varchar(128), SERVERPROPERTY('ProductVersion'))", sqlConWrk).ExecuteReader()
+            Dim sqlRdrWrk As SqlDataReader = New SqlCommand("select @@SERVERNAME, DB_NAME(), @@VERSION, CAST(SERVERPROPERTY('ProductVersion') AS nvarchar(128))", sqlConWrk).ExecuteReader()
             sqlRdrWrk.Read()
             pstrSqlRealServerName = sqlRdrWrk.GetString(0)
             pstrSqlRealDataBaseName = sqlRdrWrk.GetString(1)
