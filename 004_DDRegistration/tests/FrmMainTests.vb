@@ -93,9 +93,11 @@ Public Class FrmMainTests
         programThread.Start()
         WaitFor(Function() Application.OpenForms.OfType(Of DDRegistration.frmMain)().Any(Function(f) f.Visible), 60000)
         form = Application.OpenForms.OfType(Of DDRegistration.frmMain)().First()
-        ' Load sets the group's name near its end and pumps no messages, so once a call on the
-        ' form's thread sees it, Load is over.
-        WaitFor(Function() Text("txtGroupName") <> "", 30000)
+        ' Load sets the group's name near its end; Mono may run a call from this thread while Load
+        ' waits for the server, so Load is over only when such a call sees the name and does not
+        ' run inside Load.
+        WaitFor(Function() Read(Function() Ctl(Of TextBox)("txtGroupName").Text <> "" AndAlso
+                                    Not New StackTrace().GetFrames().Any(Function(f) f.GetMethod().Name = "frmMain_Load")), 30000)
     End Sub
 
     Private Sub CloseProgram()
