@@ -328,6 +328,10 @@ Public Class FrmMainTests
         Assert.Equal(2, CInt(Sql("SELECT count(*) FROM sysmembers WHERE member = 'DDaemonSystemUser' AND role IN ('db_datareader', 'db_datawriter')")))
         Assert.Equal(downtime, XIniValues("DDMaxDowntime"))
         Assert.Equal("Изменение параметров автоотключения|Служебная", Sql("SELECT UserName || '|' || GroupCategory FROM MBUser WHERE UserKod = 'DDEditMaxTime' AND UserType = 'Г'"))
+        AssertEveryStepTicked()
+    End Sub
+
+    Private Sub AssertEveryStepTicked()
         For Each box As String In {"chbGoodSpecUserName", "chbGoodSpecUserPass", "chbGoodMaxTime", "chbGoodGroupName"}
             Assert.True(Checked(box), box)
         Next
@@ -343,9 +347,7 @@ Public Class FrmMainTests
 
         CloseProgram()
         StartProgram()
-        For Each box As String In {"chbGoodSpecUserName", "chbGoodSpecUserPass", "chbGoodMaxTime", "chbGoodGroupName"}
-            Assert.True(Checked(box), box)
-        Next
+        AssertEveryStepTicked()
     End Sub
 
     <Fact>

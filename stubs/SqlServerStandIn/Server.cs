@@ -46,20 +46,23 @@ public class Server
 
     public static void Run(SqliteConnection connection, string sql, params (string Name, object Value)[] parameters)
     {
-        using var command = connection.CreateCommand();
-        command.CommandText = sql;
-        foreach (var (name, value) in parameters)
-            command.Parameters.AddWithValue(name, value ?? DBNull.Value);
+        using var command = Command(connection, sql, parameters);
         command.ExecuteNonQuery();
     }
 
     public static object Scalar(SqliteConnection connection, string sql, params (string Name, object Value)[] parameters)
     {
-        using var command = connection.CreateCommand();
+        using var command = Command(connection, sql, parameters);
+        return command.ExecuteScalar();
+    }
+
+    static SqliteCommand Command(SqliteConnection connection, string sql, (string Name, object Value)[] parameters)
+    {
+        var command = connection.CreateCommand();
         command.CommandText = sql;
         foreach (var (name, value) in parameters)
             command.Parameters.AddWithValue(name, value ?? DBNull.Value);
-        return command.ExecuteScalar();
+        return command;
     }
 
     /// <summary>The admin login given at start: created, or given that password again.</summary>
