@@ -33,7 +33,7 @@ namespace clsCloseInactiveProcs
             public uint dwTime;
         }
 
-        [DllImport("User32.dll")]
+        [DllImport("User32.dll", SetLastError = true)]
         static extern bool GetLastInputInfo(ref LASTINPUTINFO plii);
         /// <summary>
         /// Static and shared by all instances; each constructor sets cbSize again to the same
@@ -169,13 +169,10 @@ namespace clsCloseInactiveProcs
                 {
                     if (_IsCheckOpenedFiles)
                     {
-                        String msg = "";
                         try
                         {
-                            msg = "Directory '" + _OpenedFilesDir + "' is not allowed.";
                             DirectoryInfo dirInfo = new DirectoryInfo(_OpenedFilesDir);
                             FileStream fs = null;
-                            msg = "Files on directory '" + _OpenedFilesDir + "' is not allowed.";
                             foreach (FileInfo fi in dirInfo.GetFiles())
                             {
                                 try
@@ -207,9 +204,11 @@ namespace clsCloseInactiveProcs
                             }
 
                         }
-                        catch (InvalidCastException ex)
+                        catch (Exception)
                         {
-                            throw new COMException(msg + ex.Message);
+                            // A folder that is not named, is missing or cannot be read counts as
+                            // holding no file in use: an exception here would leave the timer
+                            // stopped and end the monitoring.
                         }
                     }
                     // While a file is still in use the event is held back, but success is still
@@ -251,17 +250,24 @@ namespace clsCloseInactiveProcs
             {
                 _CheckIntervalTimer.Stop();
             }
-            foreach (Process p in Process.GetProcesses())
+            try
             {
-                foreach (string pname in _ProcessNames4Closing)
-                    if (pname.ToUpper() == p.ProcessName.ToUpper())
-                    {
-                        p.Kill();
-                    }
+                foreach (Process p in Process.GetProcesses())
+                {
+                    foreach (string pname in _ProcessNames4Closing)
+                        if (pname.ToUpper() == p.ProcessName.ToUpper())
+                        {
+                            p.Kill();
+                        }
+                }
             }
-            if (_CheckIntervalTimer != null)
+            finally
             {
-                _CheckIntervalTimer.Start();
+                // Restarted even when a process cannot be ended, so the monitoring goes on.
+                if (_CheckIntervalTimer != null)
+                {
+                    _CheckIntervalTimer.Start();
+                }
             }
         }
 

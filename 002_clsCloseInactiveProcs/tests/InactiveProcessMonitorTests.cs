@@ -76,6 +76,28 @@ public class InactiveProcessMonitorTests
     }
 
     [Fact]
+    public void OpenedFilesFolderMissing_RaisesEventAndGoesOnMonitoring()
+    {
+        string name = UniqueName();
+        Process watched = StartCopy(name);
+        clsInactiveProcessMonitor monitor = NewMonitor(name, 100);
+        monitor.IsCheckOpenedFiles = true;
+        monitor.OpenedFilesDir = Path.Combine(Path.GetTempPath(), name + "_missing");
+        int raised = 0;
+        monitor.ProcessNotActive += delegate { raised++; };
+        try
+        {
+            monitor.start();
+            Assert.True(PumpUntil(() => raised > 1, 2000));
+        }
+        finally
+        {
+            monitor.stop();
+            watched.Kill();
+        }
+    }
+
+    [Fact]
     public void WatchedProcessNotRunning_NeverRaisesEvent()
     {
         clsInactiveProcessMonitor monitor = NewMonitor(UniqueName(), 100);

@@ -98,6 +98,7 @@ Public Class frmMain
         Dim bulRes As Boolean
         bulRes = sqlRdrWrk.Read
         sqlRdrWrk.Close()
+        sqlConWrk.Close()
         chbGoodGroupName.Checked = bulRes
 
     End Sub
@@ -249,7 +250,9 @@ Public Class frmMain
         Else
             MsgBox("Для регистрации необходимо заполнить поле [Закрытый ключ].", MsgBoxStyle.Information, "Информация")
         End If
-        MsgBox("Регистрация приложения завершена." & vbCr & "Спасибо за сотрудничество!", MsgBoxStyle.Information, "Информация")
+        If txtOpenKey.Text.Length > 0 And txtCloseKey.Text.Length > 0 Then
+            MsgBox("Регистрация приложения завершена." & vbCr & "Спасибо за сотрудничество!", MsgBoxStyle.Information, "Информация")
+        End If
     End Sub
 
     Private Sub butPasteOpenKey_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butPasteOpenKey.Click
@@ -453,6 +456,7 @@ Public Class frmMain
                     strErrorLog = "!!! Ошибка добавления группы:" + vbCrLf + ex.Message
                 End Try
             End If
+            If bulHasError Then GoTo CleaningMess
             objGroups.Requisites("Наименование").Value = "Изменение параметров автоотключения"
             objGroups.Requisites("ISBGroupCategory").Value = "Служебная"
             Try
