@@ -39,19 +39,19 @@ namespace clsCloseInactiveProcs
         /// Static and shared by all instances; each constructor sets cbSize again to the same
         /// value.
         /// </summary>
-        static LASTINPUTINFO lastInPutNfo = new LASTINPUTINFO();
+        static LASTINPUTINFO lastInputInfo = new LASTINPUTINFO();
         /// Find out the last time user input
         private static uint GetLastInputTime()
         {
-            if (!GetLastInputInfo(ref lastInPutNfo))
+            if (!GetLastInputInfo(ref lastInputInfo))
                 throw new Win32Exception(Marshal.GetLastWin32Error());
-            return lastInPutNfo.dwTime;
+            return lastInputInfo.dwTime;
         }
 
         public clsInactiveProcessMonitor()
         {
             // GetLastInputInfo fails unless cbSize holds the size of the struct.
-            lastInPutNfo.cbSize = (uint)Marshal.SizeOf(lastInPutNfo);
+            lastInputInfo.cbSize = (uint)Marshal.SizeOf(lastInputInfo);
         }
 
         private Timer _CheckIntervalTimer;
@@ -130,7 +130,7 @@ namespace clsCloseInactiveProcs
             }
         }
 
-        private void _timer_Elapsed(object sender, EventArgs e)
+        private void _CheckIntervalTimer_Tick(object sender, EventArgs e)
         {
             bool success = false;
             bool fileOpened = false;
@@ -146,7 +146,7 @@ namespace clsCloseInactiveProcs
                 // days.
                 int n = Environment.TickCount - (int)GetLastInputTime();
                 if (n > _MaxInactiveIntervalValue)
-                    ThrowInactiveEvent();
+                    RaiseInactiveEvent();
             }
             else
             {
@@ -159,9 +159,9 @@ namespace clsCloseInactiveProcs
                     }
                 // The time is measured before the reset below, so a tick where the process is not
                 // running only resets the clock and never raises the event.
-                TimeSpan ts = DateTime.Now - _LastActiveMonitorringProcess;
+                TimeSpan ts = DateTime.Now - _LastActiveMonitoringProcess;
                 if (!find)
-                    _LastActiveMonitorringProcess = DateTime.Now;
+                    _LastActiveMonitoringProcess = DateTime.Now;
                 // Unfocused mode: the event fires only if the process is running and has not held
                 // the foreground for longer than the limit, counted from start, the last focus
                 // change or the last time it fired.
@@ -215,7 +215,7 @@ namespace clsCloseInactiveProcs
                     // set below, so the timer restarts from now and the next try comes only after
                     // another full limit.
                     if (!fileOpened)
-                        ThrowInactiveEvent();
+                        RaiseInactiveEvent();
                     success = true;
                 }
             }
@@ -224,7 +224,7 @@ namespace clsCloseInactiveProcs
             if (_CheckIntervalTimer != null)
             {
                 if (success)
-                    _LastActiveMonitorringProcess = DateTime.Now;
+                    _LastActiveMonitoringProcess = DateTime.Now;
                 _CheckIntervalTimer.Start();
             }
         }
@@ -283,17 +283,16 @@ namespace clsCloseInactiveProcs
             // The GCHandle keeps the delegate alive; without it the collector could free d while
             // the native hook still calls it.
             hnd = System.Runtime.InteropServices.GCHandle.Alloc(d);
-            IntPtr foreWnd = GetForegroundWindow();
             // The hook only reports later focus changes, so the window already in front is checked
             // once here.
-            TestForegroundWindow(foreWnd);
+            TestForegroundWindow(GetForegroundWindow());
             // Set again here because the limit may never have been assigned through its property.
             tsMaxNotActiveInterval = TimeSpan.FromMilliseconds(_MaxInactiveIntervalValue);
             _CheckIntervalTimer = new Timer();
             _CheckIntervalTimer.Interval = _CheckingIntervalValue;
-            _CheckIntervalTimer.Tick += new EventHandler(_timer_Elapsed);
+            _CheckIntervalTimer.Tick += new EventHandler(_CheckIntervalTimer_Tick);
             _CheckIntervalTimer.Start();
-            _LastActiveMonitorringProcess = DateTime.Now;
+            _LastActiveMonitoringProcess = DateTime.Now;
         }
 
         public void stop()
@@ -349,7 +348,7 @@ namespace clsCloseInactiveProcs
             }
         }
 
-        private void ThrowInactiveEvent()
+        private void RaiseInactiveEvent()
         {
             if (_ProcessNotActive != null)
                 _ProcessNotActive(this, EventArgs.Empty);
@@ -357,7 +356,7 @@ namespace clsCloseInactiveProcs
 
         bool _IsActiveMonitoringProcessWindow;
         TimeSpan tsMaxNotActiveInterval;
-        DateTime _LastActiveMonitorringProcess;
+        DateTime _LastActiveMonitoringProcess;
 
         private void WinEventProc(IntPtr hWinEventHook, uint eventType, IntPtr hwnd,
             int idObject, int idChild, uint dwEventThread, uint dwmsEventTime)
@@ -383,11 +382,11 @@ namespace clsCloseInactiveProcs
                     if (_MonitoringProcsName != "" && _MonitoringProcsName == p.ProcessName.ToUpper())
                     {
                         _IsActiveMonitoringProcessWindow = true;
-                        _LastActiveMonitorringProcess = DateTime.Now;
+                        _LastActiveMonitoringProcess = DateTime.Now;
                     }
                     else if (_IsActiveMonitoringProcessWindow)
                     {
-                        _LastActiveMonitorringProcess = DateTime.Now;
+                        _LastActiveMonitoringProcess = DateTime.Now;
                         _IsActiveMonitoringProcessWindow = false;
                     }
 
