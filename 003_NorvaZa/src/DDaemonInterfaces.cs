@@ -49,7 +49,7 @@ namespace NorvaZa {
 
     #region PelveDor_Query interfaces
     /// <summary>
-    /// DD_SAFE: Defines the Queru's functions
+    /// DD_SAFE: Defines the Query's functions
     /// </summary>
     public interface IB_Alt_Query
     {
@@ -153,13 +153,13 @@ namespace NorvaZa {
         /// <summary>
         /// The name given here is the key that DeleteMenu takes later.
         /// </summary>
-        ToolStripMenuItem AddMenu(string MenuName, string MenuText, Image Image_24, Image Image_32, Image Image_42);
+        ToolStripMenuItem AddMenu(string MenuName, string MenuText, Image Image_24, Image Image_32, Image Image_48);
         void DeleteMenu(string MenuName);
         /// <summary>
         /// The name given here is the key that DeleteButton takes later.
         /// </summary>
-        ToolStripButton AddButton(string ButttonName, string ButtonText, Image Image_24, Image Image_32, Image Image_48);
-        void DeleteButton(string ButttonName);
+        ToolStripButton AddButton(string ButtonName, string ButtonText, Image Image_24, Image Image_32, Image Image_48);
+        void DeleteButton(string ButtonName);
     }//: IDDaemonAgent
     #endregion
 
