@@ -28,7 +28,7 @@ Partial Class frmMain
         Me.butGenEnquiry = New System.Windows.Forms.Button
         Me.txtServerVer = New System.Windows.Forms.TextBox
         Me.Label3 = New System.Windows.Forms.Label
-        Me.txtDateBase = New System.Windows.Forms.TextBox
+        Me.txtDataBase = New System.Windows.Forms.TextBox
         Me.Label2 = New System.Windows.Forms.Label
         Me.txtServerName = New System.Windows.Forms.TextBox
         Me.Label1 = New System.Windows.Forms.Label
@@ -90,7 +90,7 @@ Partial Class frmMain
         Me.GroupBox1.Controls.Add(Me.butGenEnquiry)
         Me.GroupBox1.Controls.Add(Me.txtServerVer)
         Me.GroupBox1.Controls.Add(Me.Label3)
-        Me.GroupBox1.Controls.Add(Me.txtDateBase)
+        Me.GroupBox1.Controls.Add(Me.txtDataBase)
         Me.GroupBox1.Controls.Add(Me.Label2)
         Me.GroupBox1.Controls.Add(Me.txtServerName)
         Me.GroupBox1.Controls.Add(Me.Label1)
@@ -177,14 +177,14 @@ Partial Class frmMain
         Me.Label3.TabIndex = 4
         Me.Label3.Text = "Версия сервера:"
         '
-        'txtDateBase
+        'txtDataBase
         '
-        Me.txtDateBase.Enabled = False
-        Me.txtDateBase.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(204, Byte))
-        Me.txtDateBase.Location = New System.Drawing.Point(107, 45)
-        Me.txtDateBase.Name = "txtDateBase"
-        Me.txtDateBase.Size = New System.Drawing.Size(185, 20)
-        Me.txtDateBase.TabIndex = 3
+        Me.txtDataBase.Enabled = False
+        Me.txtDataBase.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(204, Byte))
+        Me.txtDataBase.Location = New System.Drawing.Point(107, 45)
+        Me.txtDataBase.Name = "txtDataBase"
+        Me.txtDataBase.Size = New System.Drawing.Size(185, 20)
+        Me.txtDataBase.TabIndex = 3
         '
         'Label2
         '
@@ -616,7 +616,7 @@ Partial Class frmMain
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents txtServerName As System.Windows.Forms.TextBox
     Friend WithEvents Label2 As System.Windows.Forms.Label
-    Friend WithEvents txtDateBase As System.Windows.Forms.TextBox
+    Friend WithEvents txtDataBase As System.Windows.Forms.TextBox
     Friend WithEvents txtServerVer As System.Windows.Forms.TextBox
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents butGenEnquiry As System.Windows.Forms.Button

@@ -24,7 +24,7 @@ Public Class frmMain
         blnOpenKeyInserted = False
         blnCloseKeyInserted = False
 
-        txtDateBase.Text = pstrSqlRealDataBaseName
+        txtDataBase.Text = pstrSqlRealDataBaseName
         txtServerName.Text = pstrSqlRealServerName
         txtServerVer.Text = pstrServerVer
         XIniTableAdapterWrk.Connection.ConnectionString = pstrConnString
@@ -178,7 +178,7 @@ Public Class frmMain
             If I = 5 Then
                 sEncrip(I) = Me.txtServerName.Text.Trim.ToLower
             ElseIf I = 8 Then
-                sEncrip(I) = Me.txtDateBase.Text.Trim.ToLower
+                sEncrip(I) = Me.txtDataBase.Text.Trim.ToLower
             ElseIf I = 11 Then
                 ' Whitespace, line breaks and the word "Microsoft" are stripped from the version
                 ' text before it is encoded.
@@ -227,7 +227,7 @@ Public Class frmMain
 
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles butRegApp.Click
+    Private Sub butRegApp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles butRegApp.Click
         If txtOpenKey.Text.Length > 0 Then
             ' The flag comes from load or from an earlier insert here, so a second click updates
             ' the row instead of inserting another.
@@ -289,7 +289,6 @@ Public Class frmMain
         Dim sSQLSetLogin As String
         Dim sSQLWrk As String
         Dim sqlExcCmd As SqlCommand
-        Dim intRes As Integer
 
         bulWasError = False
 
@@ -318,7 +317,7 @@ Public Class frmMain
             End If
             Try
                 sqlExcCmd = New SqlCommand(sSQLWrk, sqlConWrk)
-                intRes = sqlExcCmd.ExecuteNonQuery()
+                sqlExcCmd.ExecuteNonQuery()
             Catch ex As Exception
                 bulHasError = True
                 ' A line break is added only when the list already has text, so errors accumulate
@@ -333,21 +332,21 @@ Public Class frmMain
             End If
             Try
                 sqlExcCmd = New SqlCommand(sSQLWrk, sqlConWrk)
-                intRes = sqlExcCmd.ExecuteNonQuery()
+                sqlExcCmd.ExecuteNonQuery()
             Catch ex As Exception
                 bulHasError = True
                 txtErrorList.Text = txtErrorList.Text & IIf(txtErrorList.Text.Length > 0, vbCrLf, "") & "!!! Ошибка создания или изменения системного пользователя базы данных:" & vbCrLf & ex.Message
             End Try
             sqlExcCmd = New SqlCommand("sp_addrolemember @rolename = 'db_datareader',@membername = '" + SqlLiteral(txtSpecUserName.Text.Trim) + "'", sqlConWrk)
             Try
-                intRes = sqlExcCmd.ExecuteNonQuery()
+                sqlExcCmd.ExecuteNonQuery()
             Catch ex As Exception
                 bulHasError = True
                 txtErrorList.Text = txtErrorList.Text & IIf(txtErrorList.Text.Length > 0, vbCrLf, "") & "!!! Ошибка назначени роли пользователю базы данных:" & vbCrLf & ex.Message
             End Try
             sqlExcCmd = New SqlCommand("sp_addrolemember @rolename = 'db_datawriter',@membername = '" + SqlLiteral(txtSpecUserName.Text.Trim) + "'", sqlConWrk)
             Try
-                intRes = sqlExcCmd.ExecuteNonQuery()
+                sqlExcCmd.ExecuteNonQuery()
             Catch ex As Exception
                 bulHasError = True
                 txtErrorList.Text = txtErrorList.Text & IIf(txtErrorList.Text.Length > 0, vbCrLf, "") & "!!! Ошибка назначени роли пользователю базы данных:" & vbCrLf & ex.Message

@@ -201,7 +201,7 @@ Public Class FrmMainTests
         StartProgram()
 
         Assert.Equal(Environment.MachineName, Text("txtServerName"))
-        Assert.Equal(DataBase, Text("txtDateBase"))
+        Assert.Equal(DataBase, Text("txtDataBase"))
         Assert.Contains("stand-in", Text("txtServerVer"))
         Assert.Equal("OPEN-1", Text("txtOpenKey"))
         Assert.Equal("CLOSE-1", Text("txtCloseKey"))
